@@ -25,9 +25,9 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
         ' reading them later would make every ratio 1.
         ContainerSize = fu.UnitsPerContainer
         NutritionalEq = fu.NutritionalEquivalent
-        ' Containers with a negative SortOrder are skipped, and the first remaining one is
-        ' used. With none left, fu is not changed at all.
-        prodContainers = ProductContainers.Where(Function(t) t.SortOrder >= 0)
+        ' The container of fu is used unless its SortOrder is negative. Without it, fu is not
+        ' changed at all.
+        prodContainers = ProductContainers.Where(Function(t) t.ID = fu.ContainerId AndAlso t.SortOrder >= 0)
 
         Dim container As cProdContainerReadOnly = prodContainers.Select(Function(prodContainer) prodContainer).FirstOrDefault()
         If container IsNot Nothing Then
@@ -107,14 +107,14 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
     End Sub
 
     ''' <summary>
-    ''' fu.UnitsPerContainer is replaced from the first container even when no product is found.
+    ''' fu.UnitsPerContainer is replaced from its container even when no product is found.
     ''' The result is empty when there is no container or product. A product rule appears once
     ''' per matching profile rule, so repeated rule IDs repeat entries.
     ''' </summary>
     Private Function GetFoodRulesForFood(ByVal fu As FoodUnits, ByVal rules As ClientList(Of cFoodRuleForProfile)) As ClientList(Of cFRProdReadOnly)
         Dim prodContainers As IEnumerable(Of cProdContainerReadOnly)
 
-        prodContainers = ProductContainers.Where(Function(t) t.SortOrder >= 0)
+        prodContainers = ProductContainers.Where(Function(t) t.ID = fu.ContainerId AndAlso t.SortOrder >= 0)
         Dim container As cProdContainerReadOnly = prodContainers.Select(Function(prodContainer) prodContainer).FirstOrDefault()
         Dim foodRules As New ClientList(Of cFRProdReadOnly)
         If container IsNot Nothing Then
@@ -147,7 +147,7 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
         ' "2" or "1". That value means no bundle limit was found.
         Dim bundleMax As Decimal = Decimal.MinValue
         Dim product As cProductReadOnly
-        prodContainers = ProductContainers.Where(Function(t) t.SortOrder >= 0)
+        prodContainers = ProductContainers.Where(Function(t) t.ID = fu.ContainerId AndAlso t.SortOrder >= 0)
         Dim container As cProdContainerReadOnly = prodContainers.Select(Function(prodContainer) prodContainer).FirstOrDefault()
         If container IsNot Nothing Then
             product = _foodRulesService.GetProduct(container.Prod_ID)

@@ -89,6 +89,19 @@ Partial Public Class EBTReissuanceService
         Return foodMaxDict
     End Function
 
+    ''' <summary>
+    ''' Returns the nutritional equivalent of the food rule on the product of the given container, 0 when there is none
+    ''' </summary>
+    Private Function FoodRuleNutritionalEqNumber(ByVal foodRuleId As Guid, ByVal containerId As Guid) As Decimal
+        Return (From prodContainer In Me.ProductContainers
+                Where prodContainer.ID = containerId
+                From product In Me.AllProducts
+                Where product.ID = prodContainer.Prod_ID
+                From prodRule In product.cFRProdReadOnlyList
+                Where prodRule.FDR_ID = foodRuleId
+                Select prodRule.NutritionalEqNr).FirstOrDefault
+    End Function
+
 #End Region 'FoodRule Related
 
     ''' <summary>

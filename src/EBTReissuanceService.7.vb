@@ -42,8 +42,6 @@ Partial Public Class EBTReissuanceService
 #End Region
 #Region " Non-Inherited Member Variables "
 
-    Private _startBundledCtgNr As Short = 0
-
 
 #End Region
 

@@ -130,6 +130,11 @@ Public WriteOnly Property FoodBenefitsService() As FoodBenefits.Interface.servic
     Private _returnedFood As New ClientList(Of CSDM.Interface.BusinessEntities.cReturnedFormula)
     Private _pendingTransferFDTU As New List(Of Date)
     Private _adjustmentTransaction As New CSDM.Interface.BusinessEntities.cEBTAdjustmentTransaction
+    Private _newFoodUnitsListV4 As ClientList(Of [Interface].BusinessEntities.FoodUnitsV4)
+    Private _oldFoodUnitsListV4 As ClientList(Of [Interface].BusinessEntities.FoodUnitsV4)
+    Private _actualFoodUnitsList As ClientList(Of [Interface].BusinessEntities.ActualFoodUnits)
+    Private _foodRulesUsed As ClientList(Of cFRProdReadOnly)
+    Private _currentMonthNeverTransfer As Boolean
 
 #End Region
 #Region " Private/Public Properties "
