@@ -21,19 +21,18 @@ Public Class AggregateFoodUnitsRulesTests
 
     ''' <summary>
     ''' The first participant's 3 units are rescaled when the second one's rule brings a new
-    ''' nutritional equivalent: 3 * 2 / 1 + 2 * 2 = 10. Category 19 leaves it out (3 + 2), and an
-    ''' equal equivalent keeps the ratio at 1 (3 + 2).
+    ''' nutritional equivalent: 3 * 2 / 1 + 2 * 2 = 10. Category 19 leaves it out (3 + 2). An equal
+    ''' equivalent (ratio 1) is the shared-container case above.
     ''' </summary>
     <Theory>
     <InlineData(1, 2, 10)>
     <InlineData(19, 2, 5)>
-    <InlineData(1, 1, 5)>
     Public Sub ANewNutritionalEquivalentRescalesTheUnits(ByVal categoryNr As Byte, ByVal secondEquivalent As Decimal, ByVal expected As Decimal)
         Dim h As New TestHousehold
         Dim unit = h.EconomicUnit()
         Dim milk = h.Container(categoryNr, 1)
         Dim firstRule = h.Rule(8, 6, 2, 1, milk)
-        Dim secondRule = If(secondEquivalent = 1, firstRule, h.Rule(8, 6, 2, secondEquivalent, milk))
+        Dim secondRule = h.Rule(8, 6, 2, secondEquivalent, milk)
         h.Issuance(h.Participant(unit, "W", 300), h.Profile("W", firstRule), "F", TestHousehold.PastMonth, h.Food(milk, 3))
         h.Issuance(h.Participant(unit, "C", 30), h.Profile("C", secondRule), "F", TestHousehold.PastMonth, h.Food(milk, 2))
 
