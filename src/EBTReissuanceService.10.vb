@@ -351,8 +351,10 @@ Partial Public Class EBTReissuanceService
                                     pctPurchased = (newUnit.IssuedUnits / totalIssuedUnits)
                                     Dim divider As Integer
                                     ' When the old unit exists, the last old formula for this
-                                    ' container sets the past usage.
+                                    ' container sets the past usage, and 0 when this participant
+                                    ' has none.
                                     If Not oldUnit Is Nothing Then
+                                        totalPastIssues = 0
                                         For Each formul In ptf.partFormsOld
                                             If newUnit.ContainerId = formul.ContainerID Then
                                                 totalPastIssues = formul.UnitsUsed

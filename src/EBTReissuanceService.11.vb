@@ -37,11 +37,12 @@ Partial Public Class EBTReissuanceService
 	Private Function IssuanceRounding(ByVal qty As Double, ByVal factor As String) As Double
 		If qty > 0 Then
 			' Splits qty into whole and fractional parts, so 2.7 gives 2 and 0.7, and HALF
-			' turns that into 2.5. Fractions always round down. CInt throws OverflowException
-			' once qty exceeds about 21.4 million.
+			' turns that into 2.5. Fractions always round down. The fraction is taken in
+			' Decimal, so 2.3 keeps 0.3 and not 0.29999. CInt throws OverflowException once
+			' qty exceeds about 21.4 million.
 			Dim beforeDecimal As Integer = CInt(Math.Floor(qty) * 100)
 			qty *= 100
-			Dim afterDecimal = qty - beforeDecimal
+			Dim afterDecimal = CDec(qty) - beforeDecimal
 
 			afterDecimal /= 100
 			beforeDecimal /= 100
@@ -109,7 +110,7 @@ Partial Public Class EBTReissuanceService
 		Dim lastAdjustmentTran As cEBTAdjustmentTransaction = (From a In adjustmentTran
 															   From f In a.cEBTAdjustmentFoodList
 															   Where a.TransactionDt Is Nothing OrElse a.TransactionDt.Value.Date > fdtu
-															   Order By a.TransactionDt.Value.Date Descending
+															   Order By a.TransactionDt.GetValueOrDefault().Date Descending
 															   Select (a)).FirstOrDefault
 
 		' The From f joins keep only issuances and adjustments that have food lines, and both

@@ -165,13 +165,13 @@ Partial Public Class EBTReissuanceService
             End If
 
             If Not foodCategory Is Nothing Then
-                filterValuesProduct.Add("FC_ID", foodCategory.ID)
+                filterValuesProduct.Add("ID", prodContainer.Prod_ID)
                 Dim product As cProductReadOnly = AllProducts.FindFirstInTheList(filterValuesProduct)
 
                 If Not product Is Nothing Then
                     ' This needs both the product's InfantFoodIn and the category's FormulaIn,
-                    ' unless the category is medical food. Only the first product found in the
-                    ' category is tested.
+                    ' unless the category is medical food. The container's own product is
+                    ' tested.
                     If (product.InfantFoodIn = True AndAlso foodCategory.FormulaIn) OrElse isCategoryInfantMedicalFood Then
                         infantFormulaOrMedicalFood = True
                     End If
@@ -268,7 +268,9 @@ Partial Public Class EBTReissuanceService
         'Get 1 product, from the above dataset, before quantity adjustment
         Dim cProd As FoodRuleController.Interface.BusinessEntities.cProductReadOnly = filteredProducts.Select(Function(lst) lst.product).FirstOrDefault
 
-        quantity.DecimalIssuanceCd = cProd.DecimalBasedIssuanceCd
+        If cProd IsNot Nothing Then
+            quantity.DecimalIssuanceCd = cProd.DecimalBasedIssuanceCd
+        End If
 
         Return quantity
     End Function
@@ -307,10 +309,9 @@ Partial Public Class EBTReissuanceService
                     Dim filterValues As New Hashtable
                     filterValues.Add("Prod_ID", prod)
                     Dim cProdCont As FoodRuleController.Interface.BusinessEntities.cProdContainerReadOnly = ProductContainers.FindFirstInTheList(filterValues)
-                    ' If that product has no container, the search stops without trying other
-                    ' products, and Guid.Empty is returned.
+                    ' If that product has no container, the next product is tried.
                     If cProdCont Is Nothing Then
-                        Exit For
+                        Continue For
                     Else
                         Id = cProdCont.ID
                         Exit For

@@ -54,9 +54,9 @@ Partial Public Class EBTReissuanceService
             orderedlst.SortList("CreateDt", ListSortDirection.Descending)
 
             Dim issueHashtable As New Hashtable
-            For Each issue As cParticipantEBTIssuance In part.cParticipantEBTIssuanceList
-                ' Only the first issuance in list order is kept for each FirstUseDt date.
-                ' Later issuances on the same date are skipped in the next loop. Every
+            For Each issue As cParticipantEBTIssuance In orderedlst
+                ' Only the latest created issuance is kept for each FirstUseDt date.
+                ' Older issuances on the same date are skipped in the next loop. Every
                 ' issuance must have FirstUseDt set, because .Value throws on Nothing.
                 If Not issueHashtable.ContainsKey(issue.FirstUseDt.Value.Date) Then
                     issueHashtable(issue.FirstUseDt.Value.Date) = issue.ID

@@ -217,9 +217,9 @@ Partial Public Class EBTReissuanceService
 
                 If Not adjFdList Is Nothing And adjFdList.Count > 0 Then
 
-                    ' Adjustments with no quantity add nothing; for example, an issued
-                    ' quantity of 3 with later adjustments of -1 and +2 becomes 4.
-                    For Each fd In From adjFd In adjFdList Where adjFd.Quantity.HasValue
+                    ' Adjustments of this container with no quantity add nothing; for example,
+                    ' an issued quantity of 3 with later adjustments of -1 and +2 becomes 4.
+                    For Each fd In From adjFd In adjFdList Where adjFd.Quantity.HasValue AndAlso adjFd.PCon_ID.Equals(foodItem.PCon_ID)
                         If fd.Quantity.HasValue Then
                             actualFoodUnit.Quantity += fd.Quantity.Value
                         End If

@@ -194,7 +194,7 @@ Partial Public Class EBTReissuanceService
                         If TempSum > ftemp Then
 
                             'Remove ALL formulas from New Unit and FI Qty
-                            For Each newRec In _newFoodUnitsListV4
+                            For Each newRec In _newFlist
 
                                 For Each pt In newRec.PartData
                                     If pt.partId = Part.ID Then

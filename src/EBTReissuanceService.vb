@@ -252,13 +252,13 @@ Public WriteOnly Property FoodBenefitsService() As FoodBenefits.Interface.servic
             Dim cardToConsider As CSDM.Interface.BusinessEntities.cEBTCard = Nothing
             If Not (_selectedIncomeFamily Is Nothing) Then
                 ' This getter changes the family's card list. When no active card is known but a
-                ' card number is, the cards with that number are loaded and appended before
-                ' MostRecentActiveCard is read again. If the loaded cards include no active one,
-                ' the result is still Nothing.
+                ' card number is, the cards with that number are loaded and those not yet in the
+                ' list appended before MostRecentActiveCard is read again. If the loaded cards
+                ' include no active one, the result is still Nothing.
                 If _selectedIncomeFamily.MostRecentActiveCard Is Nothing Then
                     If _selectedIncomeFamily.CardNr.HasValue Then
                         Dim cardList As CSDM.Interface.BusinessEntities.cEBTCardDataSetEntity = _service.GetEBTCardByCardNr(_selectedIncomeFamily.CardNr.Value)
-                        _selectedIncomeFamily.cEBTCardList.AddRange(cardList.cEBTCardList)
+                        _selectedIncomeFamily.cEBTCardList.AddRange(cardList.cEBTCardList.Where(Function(card) Not _selectedIncomeFamily.cEBTCardList.Exists(Function(c) c.ID = card.ID)))
                     End If
                 End If
 

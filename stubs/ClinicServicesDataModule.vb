@@ -363,6 +363,7 @@ Namespace TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
         Public Property ID As Guid
         Public Property EBTA_ID As Guid
         Public Property InsertStfpID As Guid
+        Public Property PCon_ID As Guid?
         Public Property Quantity As Decimal?
     End Class
 

@@ -96,6 +96,23 @@ Public Class AggregateFoodUnitsRulesTests
     End Sub
 
     ''' <summary>
+    ''' A product that is no infant food, listed first in the formula's category, does not hide
+    ''' the formula: the container's own product is checked.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFormulaCheckReadsTheContainersOwnProduct()
+        Dim h As New TestHousehold
+        Dim formula As cProdContainerReadOnly = Nothing
+        Dim infant = AnInfant(h, formula, 624, "PART", "PART", False)
+        h.FoodRules.Products.Insert(0, New cProductReadOnly With {.ID = Guid.NewGuid(), .FC_ID = formula.FoodCategoryID})
+        h.Issuance(infant, FoodProfile(h, infant), "F", TestHousehold.PastMonth, h.Food(formula, 4))
+
+        h.Aggregate(TestHousehold.PastMonth)
+
+        Assert.Equal(624D, h.NewUnits(formula).MaxFRAllowance)
+    End Sub
+
+    ''' <summary>
     ''' Extra ounces of 90 (partially breastfed) and 120 (not breastfed) on top of the rule's 780,
     ''' 520 or 260 units, prorated by 2/3 and 1/3.
     ''' </summary>
@@ -130,15 +147,33 @@ Public Class AggregateFoodUnitsRulesTests
         Dim formula As cProdContainerReadOnly = Nothing
         Dim infant = AnInfant(h, formula, 999, "PART", "PART", True)
         h.Issuance(infant, FoodProfile(h, infant), "F", TestHousehold.CurrentMonth, h.Food(formula, 4))
-        Dim unit = h.DataModule.BenefitFamily.cIncomeFamilyList(0)
-        unit.CardNr = 42
-        unit.cEBTCardList.Add(Card(formula, "HOTC", TestHousehold.CurrentMonth.AddMonths(1)))
-        h.DataModule.BenefitFamily.cEBTCardList.Add(Card(formula, "ACTV", TestHousehold.CurrentMonth.AddMonths(-1)))
+        HotAndActiveCards(h, formula)
 
         h.Aggregate(TestHousehold.CurrentMonth)
 
         Assert.Equal({TestHousehold.CurrentMonth}, h.Field(Of List(Of Date))("_pendingTransferFDTU"))
         Assert.Equal(870D, h.NewUnits(formula).MaxFRAllowance)
+    End Sub
+
+    ''' <summary>
+    ''' Of two issuances for the month, the latest created decides: the older one, listed first,
+    ''' was made under the prescription in effect, the newer one under another, so the transfer
+    ''' is checked.
+    ''' </summary>
+    <Fact>
+    Public Sub TheLatestCreatedIssuanceOfAMonthDecidesTheReissue()
+        Dim h As New TestHousehold
+        Dim formula As cProdContainerReadOnly = Nothing
+        Dim infant = AnInfant(h, formula, 999, "PART", "PART", True)
+        Dim older = h.Issuance(infant, FoodProfile(h, infant), "F", TestHousehold.CurrentMonth, h.Food(formula, 4))
+        older.PRx_ID = infant.cParticipantRXList(0).ID
+        older.CreateDt = older.CreateDt.Value.AddDays(-1)
+        h.Issuance(infant, FoodProfile(h, infant), "F", TestHousehold.CurrentMonth, h.Food(formula, 4))
+        HotAndActiveCards(h, formula)
+
+        h.Aggregate(TestHousehold.CurrentMonth)
+
+        Assert.Equal({TestHousehold.CurrentMonth}, h.Field(Of List(Of Date))("_pendingTransferFDTU"))
     End Sub
 
     <Fact>
@@ -227,6 +262,17 @@ Public Class AggregateFoodUnitsRulesTests
     Private Shared Function FoodProfile(ByVal h As TestHousehold, ByVal infant As cParticipant) As cPProfileReadOnly
         Return h.FoodRules.GetParticipantProfile(infant.cParticipantRXList(0).PPro_ID)
     End Function
+
+    ''' <summary>
+    ''' A hot card of the first economic unit that still holds this month's formula, and an active
+    ''' card with that card number, loaded through the data module, that has no transfer of it.
+    ''' </summary>
+    Private Shared Sub HotAndActiveCards(ByVal h As TestHousehold, ByVal formula As cProdContainerReadOnly)
+        Dim unit = h.DataModule.BenefitFamily.cIncomeFamilyList(0)
+        unit.CardNr = 42
+        unit.cEBTCardList.Add(Card(formula, "HOTC", TestHousehold.CurrentMonth.AddMonths(1)))
+        h.DataModule.BenefitFamily.cEBTCardList.Add(Card(formula, "ACTV", TestHousehold.CurrentMonth.AddMonths(-1)))
+    End Sub
 
     ''' <summary>
     ''' A card whose newest transaction is of that type, issued this month's formula a few days
