@@ -20,7 +20,6 @@ Implements IEBTReissuanceService, IDisposable
     ''' _benesToWrite instead of the family's current issuances for the first list only.
     ''' </summary>
     Public Sub AggregateFoodUnitsV4(FDTU As DateTimeOffset, UseBenefitsToWrite As Boolean)
-        Dim ebtIssuance As cParticipantEBTIssuance
         ' Every list and the latest issue date are reset on each call, so repeated calls do not
         ' carry totals over.
         _newFoodUnitsListV4 = New ClientList(Of FoodUnitsV4)
@@ -31,7 +30,6 @@ Implements IEBTReissuanceService, IDisposable
         Dim effectiveEBTIssuanceList As IEnumerable(Of cParticipantEBTIssuance) = Nothing
         Dim effectiveReturnedIssuanceList As IEnumerable(Of cParticipantEBTIssuance) = Nothing
         Dim effectiveReturnedFormulaList As IEnumerable(Of cReturnedFormula) = Nothing
-        Dim healthStatusFromDB = New Hashtable
         'Determine data source to use for updating food units & foodpart data 
         If UseBenefitsToWrite Then
 
@@ -40,17 +38,17 @@ Implements IEBTReissuanceService, IDisposable
 
         Else
             'Use either newer calculated benes or the current benes
-            Dim temp = From part In CurrentBenefitFamily.CurrentParticipants
+            Dim participantIssuances = From part In CurrentBenefitFamily.CurrentParticipants
                        Where part.CurrentParticipantIncFamily IsNot Nothing AndAlso part.CurrentParticipantIncFamily.IncF_ID = _selectedEconomicUnit
                        From issuance In part.cParticipantEBTIssuanceList
                        Where issuance.EffectiveStartDate <= FDTU AndAlso issuance.EffectiveEndDate >= FDTU
                        Select part,
                               issuance
 
-            effectiveEBTIssuanceList = (From Issuance In temp
+            effectiveEBTIssuanceList = (From Issuance In participantIssuances
                                         Select Issuance.issuance).ToList
         End If
-        Dim temp2 = From part In CurrentBenefitFamily.CurrentParticipants
+        Dim creationDates = From part In CurrentBenefitFamily.CurrentParticipants
                     Where part.CurrentParticipantIncFamily IsNot Nothing AndAlso part.CurrentParticipantIncFamily.IncF_ID = _selectedEconomicUnit
                     From issuance In part.cParticipantEBTIssuanceList
                     Where issuance.EffectiveStartDate <= FDTU AndAlso issuance.EffectiveEndDate >= FDTU
@@ -59,30 +57,30 @@ Implements IEBTReissuanceService, IDisposable
 
         ' On an empty result, FirstOrDefault yields DateTimeOffset's default, and the check below
         ' then skips the return lists. They stay Nothing, and steps 4 and 5 do nothing.
-        _mostRecentIssueDate = temp2.FirstOrDefault
+        _mostRecentIssueDate = creationDates.FirstOrDefault
         'Determine data source to use for updating actual food units
         If _mostRecentIssueDate.Date > Date.MinValue Then
 
             ' Only issuances with proration code "F" are treated as returned issuances.
-            Dim temp5 = From part In CurrentBenefitFamily.CurrentParticipants
+            Dim participantFullIssuances = From part In CurrentBenefitFamily.CurrentParticipants
                         Where part.CurrentParticipantIncFamily IsNot Nothing AndAlso part.CurrentParticipantIncFamily.IncF_ID = _selectedEconomicUnit
                         From issuance In part.cParticipantEBTIssuanceList
                         Where issuance.EffectiveStartDate <= FDTU AndAlso issuance.EffectiveEndDate >= FDTU AndAlso issuance.ProrationCd = "F"
                         Select part,
                                issuance
 
-            effectiveReturnedIssuanceList = (From issuance In temp5
+            effectiveReturnedIssuanceList = (From issuance In participantFullIssuances
                                              Select issuance.issuance).ToList
 
 
-            Dim temp3 = From part In CurrentBenefitFamily.CurrentParticipants
+            Dim participantReturnedFormulas = From part In CurrentBenefitFamily.CurrentParticipants
                         Where part.CurrentParticipantIncFamily IsNot Nothing AndAlso part.CurrentParticipantIncFamily.IncF_ID = _selectedEconomicUnit
                         From returnFormula In part.cReturnedFormulaList
                         Where returnFormula.EffectiveStartDate <= FDTU AndAlso returnFormula.EffectiveEndDate >= FDTU
                         Select part,
                                returnFormula
 
-            effectiveReturnedFormulaList = (From rFormula In temp3
+            effectiveReturnedFormulaList = (From rFormula In participantReturnedFormulas
                                             Select rFormula.returnFormula).ToList
 
         End If
@@ -96,8 +94,8 @@ Implements IEBTReissuanceService, IDisposable
 
 
         For Each EBT In effectiveEBTIssuanceList
-            Dim DPRofile = EBT.DerivedProfileID
-            Dim prtid = EBT.Part_ID.Value
+            Dim derivedProfileId = EBT.DerivedProfileID
+            Dim partId = EBT.Part_ID.Value
             For Each foodItem As FIFoodQty In EBT.FoodItems
                 Dim foodRuleForProfile As ClientList(Of cFoodRuleForProfile)
                 Dim fUnitsAddedAlreadyInFU As Boolean = True
@@ -105,19 +103,19 @@ Implements IEBTReissuanceService, IDisposable
                 foodUnits.relevantFoodRules = New ClientList(Of cFRProdReadOnly)
                 Dim foodUnitParts = New FoodUnitPartData
                 foodUnitParts.isFormula = False
-                foodUnitParts.partId = prtid
+                foodUnitParts.partId = partId
                 If _newFoodUnitsListV4.Count > 0 Then
                     'if food package containing formula, see if same formula exists in newFoodUnitsList. If yes, aggregate units. if no, add food units to list
                     Dim containerID = foodItem.ContainerID
                     ' Food units are merged by ContainerId across all participants and issuances,
                     ' so one entry holds the whole family's totals for a container.
-                    Dim foodUnitzV4 = (From item In _newFoodUnitsListV4
+                    Dim existingFoodUnits = (From item In _newFoodUnitsListV4
                                        Where item.ContainerId = containerID
                                        Select item).FirstOrDefault
 
-                    If foodUnitzV4 IsNot Nothing Then
+                    If existingFoodUnits IsNot Nothing Then
                         fUnitsAddedAlreadyInFU = False
-                        foodUnits = foodUnitzV4
+                        foodUnits = existingFoodUnits
                     Else
                         'Add new units
                     End If
@@ -127,7 +125,6 @@ Implements IEBTReissuanceService, IDisposable
 
                 End If
 
-                Dim category_NR = foodItem.CategoryNr
                 foodUnits.CategoryNr = foodItem.CategoryNr
                 foodUnits.SubCategoryNr = foodItem.SubCategoryNr
                 foodUnits.ContainerId = foodItem.ContainerID
@@ -140,7 +137,7 @@ Implements IEBTReissuanceService, IDisposable
                 foodUnitParts.categoryNr = foodUnits.CategoryNr
                 foodUnitParts.subcategoryNr = foodUnits.SubCategoryNr
 
-                foodRuleForProfile = _foodRulesService.GetFoodRulesForProfile(DPRofile)
+                foodRuleForProfile = _foodRulesService.GetFoodRulesForProfile(derivedProfileId)
 
                 ' This runs before the unit arithmetic and the foodRule check, which read the
                 ' fields of foodUnits after it.
@@ -182,7 +179,7 @@ Implements IEBTReissuanceService, IDisposable
                 If foodUnits.foodRule IsNot Nothing Then
                     'Add max qty for food item rule 
                     Dim foodRuleMaxval = GetFoodMaxQty(foodItem.ContainerID, foodRuleForProfile)
-                    Dim part = CurrentBenefitFamily.CurrentParticipants.Where(Function(pt) pt.Part_ID = prtid).Select(Function(pt) pt).FirstOrDefault
+                    Dim part = CurrentBenefitFamily.CurrentParticipants.Where(Function(pt) pt.Part_ID = partId).FirstOrDefault
 
                     ' If no participant matches, no maximum is set, but the part data is still
                     ' added below.
@@ -204,11 +201,11 @@ Implements IEBTReissuanceService, IDisposable
                             Dim maxUnitDefault = 0D
 
                             'Set default value
-                            If True = IsEqual(EBT.ProrationCd, "F") Then
+                            If IsEqual(EBT.ProrationCd, "F") Then
                                 maxUnitDefault = foodRuleMaxval.Item("F") * foodUnits.UnitsPerContainer * foodUnits.NutritionalEquivalent
-                            ElseIf True = IsEqual(EBT.ProrationCd, "2") Then
+                            ElseIf IsEqual(EBT.ProrationCd, "2") Then
                                 maxUnitDefault = foodRuleMaxval.Item("2") * foodUnits.UnitsPerContainer * foodUnits.NutritionalEquivalent
-                            ElseIf True = IsEqual(EBT.ProrationCd, "1") Then
+                            ElseIf IsEqual(EBT.ProrationCd, "1") Then
                                 maxUnitDefault = foodRuleMaxval.Item("1") * foodUnits.UnitsPerContainer * foodUnits.NutritionalEquivalent
                             End If
 
@@ -230,10 +227,10 @@ Implements IEBTReissuanceService, IDisposable
                             ' The lower of the formula-type maximum and the rule default wins. A
                             ' default of 0, from an unmatched proration code, lets the default win
                             ' whenever the formula maximum is not negative.
-                            If CType(foodRulesMaxConstraintNr, Decimal) < maxUnitDefault Then
-                                foodUnits.MaxFRAllowance = CType(foodRulesMaxConstraintNr, Decimal)
-                                foodUnitParts.maxForBundle += CType(foodRulesMaxConstraintNr, Decimal)
-                                foodUnitParts.maxForFood = CType(foodRulesMaxConstraintNr, Decimal)
+                            If foodRulesMaxConstraintNr < maxUnitDefault Then
+                                foodUnits.MaxFRAllowance = foodRulesMaxConstraintNr
+                                foodUnitParts.maxForBundle += foodRulesMaxConstraintNr
+                                foodUnitParts.maxForFood = foodRulesMaxConstraintNr
                             Else
                                 foodUnits.MaxFRAllowance = maxUnitDefault
                                 foodUnitParts.maxForBundle += maxUnitDefault
@@ -242,11 +239,11 @@ Implements IEBTReissuanceService, IDisposable
 
                         Else
 
-                            If True = IsEqual(EBT.ProrationCd, "F") Then
+                            If IsEqual(EBT.ProrationCd, "F") Then
                                 foodUnits.MaxFRAllowance = foodRuleMaxval.Item("F") * foodUnits.UnitsPerContainer * foodUnits.NutritionalEquivalent
-                            ElseIf True = IsEqual(EBT.ProrationCd, "2") Then
+                            ElseIf IsEqual(EBT.ProrationCd, "2") Then
                                 foodUnits.MaxFRAllowance = foodRuleMaxval.Item("2") * foodUnits.UnitsPerContainer * foodUnits.NutritionalEquivalent
-                            ElseIf True = IsEqual(EBT.ProrationCd, "1") Then
+                            ElseIf IsEqual(EBT.ProrationCd, "1") Then
                                 foodUnits.MaxFRAllowance = foodRuleMaxval.Item("1") * foodUnits.UnitsPerContainer * foodUnits.NutritionalEquivalent
                             End If
 
@@ -259,7 +256,7 @@ Implements IEBTReissuanceService, IDisposable
 
                         If IsFoodInfantFormula(foodUnits.ContainerId) Then
 
-                            Dim prof = _foodRulesService.GetParticipantProfile(DPRofile)
+                            Dim prof = _foodRulesService.GetParticipantProfile(derivedProfileId)
 
                             foodUnitParts.isFormula = True
 
@@ -285,12 +282,12 @@ Implements IEBTReissuanceService, IDisposable
                                                     ' using decimal division without rounding. For
                                                     ' example, an extra of 30 adds 20 under code "2" and
                                                     ' 10 under code "1".
-                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaPartBF * CType(2, Decimal) / CType(3, Decimal)
-                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaPartBF * CType(2, Decimal) / CType(3, Decimal)
+                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaPartBF * 2D / 3D
+                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaPartBF * 2D / 3D
 
                                                 Case "1"
-                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaPartBF / CType(3, Decimal)
-                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaPartBF / CType(3, Decimal)
+                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaPartBF / 3D
+                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaPartBF / 3D
                                                 Case Else
                                                     foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaPartBF
                                                     foodUnitParts.maxForBundle += InfantExtraOuncesFormulaPartBF
@@ -298,12 +295,12 @@ Implements IEBTReissuanceService, IDisposable
                                         Case "NONE"
                                             Select Case EBT.ProrationCd
                                                 Case "2"
-                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaNoBF * CType(2, Decimal) / CType(3, Decimal)
-                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaNoBF * CType(2, Decimal) / CType(3, Decimal)
+                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaNoBF * 2D / 3D
+                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaNoBF * 2D / 3D
 
                                                 Case "1"
-                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaNoBF / CType(3, Decimal)
-                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaNoBF / CType(3, Decimal)
+                                                    foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaNoBF / 3D
+                                                    foodUnitParts.maxForBundle += InfantExtraOuncesFormulaNoBF / 3D
                                                 Case Else
                                                     foodUnits.MaxFRAllowance += InfantExtraOuncesFormulaNoBF
                                                     foodUnitParts.maxForBundle += InfantExtraOuncesFormulaNoBF
@@ -336,7 +333,7 @@ Implements IEBTReissuanceService, IDisposable
                         ' data carries the allowance including any special-diet extra ounces.
                         foodUnitParts.maxForFood = foodUnits.MaxFRAllowance
 
-                        Dim fUnitzV4 = (From item In _newFoodUnitsListV4
+                        Dim existingFoodUnits = (From item In _newFoodUnitsListV4
                                         Where item.ContainerId = foodUnits.ContainerId
                                         Select item).FirstOrDefault
 
@@ -344,7 +341,7 @@ Implements IEBTReissuanceService, IDisposable
                         ' or its total is still zero. When several participants share a container,
                         ' later participants leave TotalMaxFRAllowance as the first non-zero
                         ' value.
-                        If fUnitzV4 Is Nothing OrElse foodUnits.TotalMaxFRAllowance = 0 Then
+                        If existingFoodUnits Is Nothing OrElse foodUnits.TotalMaxFRAllowance = 0 Then
 
                             foodUnits.TotalMaxFRAllowance += foodUnits.MaxFRAllowance
 
@@ -353,8 +350,8 @@ Implements IEBTReissuanceService, IDisposable
                         foodUnits.PartData.Add(foodUnitParts)
                         ' The relevant rules are de-duplicated, so a rule shared by several
                         ' participants appears once per container.
-                        Dim foodRules2 = GetFoodRulesForFood(foodUnits, foodRuleForProfile)
-                        For Each rule In foodRules2
+                        Dim relevantRules = GetFoodRulesForFood(foodUnits, foodRuleForProfile)
+                        For Each rule In relevantRules
                             If Not foodUnits.relevantFoodRules.Contains(rule) Then
                                 foodUnits.relevantFoodRules.Add(rule)
                             End If
@@ -384,25 +381,25 @@ Implements IEBTReissuanceService, IDisposable
             'Step 4: Process Food based on type/category & update Food Units
             For Each returnEBTIssuance In effectiveReturnedIssuanceList
 
-                Dim returnDPRofile = returnEBTIssuance.DerivedProfileID
-                Dim foodRuleForProfile As cPProfileReadOnly
-                foodRuleForProfile = _foodRulesService.GetParticipantProfile(returnDPRofile)
-                Dim returnPrtid = returnEBTIssuance.Part_ID.Value
-                Dim part = CurrentBenefitFamily.CurrentParticipants.Where(Function(p) p.Part_ID = returnPrtid).Select(Function(p) p).FirstOrDefault
+                Dim returnDerivedProfileId = returnEBTIssuance.DerivedProfileID
+                Dim returnProfile As cPProfileReadOnly
+                returnProfile = _foodRulesService.GetParticipantProfile(returnDerivedProfileId)
+                Dim returnPartId = returnEBTIssuance.Part_ID.Value
+                Dim part = CurrentBenefitFamily.CurrentParticipants.Where(Function(p) p.Part_ID = returnPartId).FirstOrDefault
 
                 'Adjust DQ flag if available
-                Dim partialSpecialDiet2 As Boolean = True
+                Dim formulaOnly As Boolean = True
                 ' This stays True only if every item is formula or medical food. An issuance with
                 ' no food items also leaves it True.
                 For Each item In returnEBTIssuance.FoodItems
                     If Not IsCategoryFormulaOrMedicalFood(item.CategoryNr) Then
-                        partialSpecialDiet2 = False
+                        formulaOnly = False
                         Exit For
                     End If
                 Next
 
                 For Each foodItem As FIFoodQty In returnEBTIssuance.FoodItems
-                    Dim foodRuleForProfile2 As ClientList(Of cFoodRuleForProfile)
+                    Dim foodRuleForProfile As ClientList(Of cFoodRuleForProfile)
                     Dim foodUnits = New FoodUnitsV4
                     Dim foodUnitsAddedAlready As Boolean = True
                     foodUnits.relevantFoodRules = New ClientList(Of cFRProdReadOnly)
@@ -432,13 +429,13 @@ Implements IEBTReissuanceService, IDisposable
                     foodUnits.IssuedQty += foodItem.ItemQuantityDecimal
 
                     Dim foodUnitPartData = New FoodUnitPartData
-                    foodUnitPartData.partId = returnPrtid
+                    foodUnitPartData.partId = returnPartId
                     foodUnitPartData.isFormula = False
-                    foodUnitPartData.specialDiet = foodRuleForProfile.SpecialDietIn
-                    foodUnitPartData.formulaOnly = partialSpecialDiet2
+                    foodUnitPartData.specialDiet = returnProfile.SpecialDietIn
+                    foodUnitPartData.formulaOnly = formulaOnly
 
-                    foodRuleForProfile2 = _foodRulesService.GetFoodRulesForProfile(returnDPRofile)
-                    GetFoodRuleDetails(foodUnits, foodRuleForProfile2)
+                    foodRuleForProfile = _foodRulesService.GetFoodRulesForProfile(returnDerivedProfileId)
+                    GetFoodRuleDetails(foodUnits, foodRuleForProfile)
 
                     'Populate Food Unit Asms
                     foodUnitPartData.NutritionalEq = foodUnits.NutritionalEquivalent
@@ -493,8 +490,8 @@ Implements IEBTReissuanceService, IDisposable
                                     ' This can only lower the participant's maxForFood. The
                                     ' container's MaxFRAllowance and TotalMaxFRAllowance keep the
                                     ' rule value.
-                                    If CType(maxFormulaQty, Decimal) < foodUnitPartData.maxForFood Then
-                                        foodUnitPartData.maxForFood = CType(maxFormulaQty, Decimal)
+                                    If maxFormulaQty < foodUnitPartData.maxForFood Then
+                                        foodUnitPartData.maxForFood = maxFormulaQty
                                     End If
 
                                 End If
@@ -531,15 +528,15 @@ Implements IEBTReissuanceService, IDisposable
                         foodUnits.PartData.Add(foodUnitPartData)
 
                         'Add relevant food rules
-                        Dim foodRules2 = GetFoodRulesForFood(foodUnits, foodRuleForProfile2)
-                        For Each rule In foodRules2
+                        Dim relevantRules = GetFoodRulesForFood(foodUnits, foodRuleForProfile)
+                        For Each rule In relevantRules
                             If Not foodUnits.relevantFoodRules.Contains(rule) Then foodUnits.relevantFoodRules.Add(rule)
                         Next
 
                     End If
 
                     If foodUnitsAddedAlready Then
-                        foodUnits.PartId = returnPrtid
+                        foodUnits.PartId = returnPartId
                         _oldFoodUnitsListV4.Add(foodUnits)
                     End If
 
@@ -553,7 +550,7 @@ Implements IEBTReissuanceService, IDisposable
             For Each returnEBTIssuance In effectiveReturnedIssuanceList
 
                 Dim returnReturnedFood As IEnumerable(Of cReturnedFormula) = Nothing
-                Dim prtidForRetuns = returnEBTIssuance.Part_ID.Value
+                Dim returnPartId = returnEBTIssuance.Part_ID.Value
 
                 If effectiveReturnedFormulaList IsNot Nothing AndAlso effectiveReturnedFormulaList.Count > 0 Then
                     ' Returned formula is matched to its issuance by ParentEBTIssuanceID, not by
@@ -582,7 +579,7 @@ Implements IEBTReissuanceService, IDisposable
                         If oldFoodUnits4 IsNot Nothing Then
 
                             For Each foodUnitPartData In oldFoodUnits4.PartData
-                                If foodUnitPartData.partId = prtidForRetuns Then
+                                If foodUnitPartData.partId = returnPartId Then
                                     ' Each matching part gets the sum of returns for its
                                     ' participant, replacing any earlier value rather than adding
                                     ' to it.
