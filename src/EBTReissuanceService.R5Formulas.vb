@@ -29,8 +29,8 @@ Partial Public Class EBTReissuanceService
         ' Nothing.
         If Me._oldFoodUnitsListV4 Is Nothing Then Me._oldFoodUnitsListV4 = New TALMEBEX.Infrastructure.Interface.BusinessEntities.ClientList(Of FoodUnitsV4)
         If Me._newFoodUnitsListV4 Is Nothing Then Me._newFoodUnitsListV4 = New TALMEBEX.Infrastructure.Interface.BusinessEntities.ClientList(Of FoodUnitsV4)
-        Dim _oldFlist = GetFormulaOrMedicalFoods(Me._oldFoodUnitsListV4)
-        Dim _newFlist = GetFormulaOrMedicalFoods(Me._newFoodUnitsListV4)
+        Dim oldFormulaUnits = GetFormulaOrMedicalFoods(Me._oldFoodUnitsListV4)
+        Dim newFormulaUnits = GetFormulaOrMedicalFoods(Me._newFoodUnitsListV4)
 
         Dim ftemp As Decimal
         Dim UnitsIssuedFormulaUsed As Decimal
@@ -40,33 +40,33 @@ Partial Public Class EBTReissuanceService
         Dim itemQty As Decimal
         ' These are family-wide totals over the old formula items. The first sums used units
         ' and the second sums issued units.
-        UnitsIssuedFormulaUsed = _oldFlist.Sum(Function(Item) Item.UsedUnits)
-        UnitsIssuedAllFoodUsed = _oldFlist.Sum(Function(Item) Item.IssuedUnits)
+        UnitsIssuedFormulaUsed = oldFormulaUnits.Sum(Function(Item) Item.UsedUnits)
+        UnitsIssuedAllFoodUsed = oldFormulaUnits.Sum(Function(Item) Item.IssuedUnits)
 
         ' With no new formula or medical food items nothing is recalculated, and an empty list
         ' is returned.
-        If _newFlist.Count > 0 Then
+        If newFormulaUnits.Count > 0 Then
 
             ' This holds one entry per participant ID, gathering that participant's old and
             ' new formula rows across all containers.
-            Dim LUpdateList As List(Of ParticipantForReissue) = New List(Of ParticipantForReissue)
-            Dim OldFormulaPart As ParticipantForReissue = Nothing
+            Dim participantsForReissue As List(Of ParticipantForReissue) = New List(Of ParticipantForReissue)
+            Dim reissuePart As ParticipantForReissue = Nothing
 
             'Get all old formulas records
-            For Each oldFormulas In _oldFlist
+            For Each oldFormulas In oldFormulaUnits
                 For Each part In oldFormulas.PartData
 
                     ' The lookup keeps a single entry per partId even when the participant
                     ' appears under several containers.
-                    OldFormulaPart = (From p In LUpdateList _
+                    reissuePart = (From p In participantsForReissue _
                                       Where p.ID = part.partId _
                                       Select p).FirstOrDefault
 
                     'If it is not found in a list, then add it
-                    If OldFormulaPart Is Nothing Then
-                        OldFormulaPart = New ParticipantForReissue
-                        OldFormulaPart.ID = part.partId
-                        LUpdateList.Add(OldFormulaPart)
+                    If reissuePart Is Nothing Then
+                        reissuePart = New ParticipantForReissue
+                        reissuePart.ID = part.partId
+                        participantsForReissue.Add(reissuePart)
                     End If
 
                     Dim All = New TALMEBEX.EBTReissuanceService.Interface.BusinessEntities.ParticipantFormula()
@@ -87,24 +87,24 @@ Partial Public Class EBTReissuanceService
                     All.UnitsUsed = 0
                     All.isFormula = part.isFormula
                     All.age = part.age
-                    OldFormulaPart.partFormsOld.Add(All)
+                    reissuePart.partFormsOld.Add(All)
 
                 Next
             Next
 
             'Get all new formulas records
-            For Each formulas In _newFlist
+            For Each formulas In newFormulaUnits
                 For Each part In formulas.PartData
 
-                    OldFormulaPart = (From p In LUpdateList _
+                    reissuePart = (From p In participantsForReissue _
                                       Where p.ID = part.partId _
                                       Select p).FirstOrDefault
 
                     'If it is not found in a list, then add it
-                    If OldFormulaPart Is Nothing Then
-                        OldFormulaPart = New ParticipantForReissue
-                        OldFormulaPart.ID = part.partId
-                        LUpdateList.Add(OldFormulaPart)
+                    If reissuePart Is Nothing Then
+                        reissuePart = New ParticipantForReissue
+                        reissuePart.ID = part.partId
+                        participantsForReissue.Add(reissuePart)
                     End If
 
                     Dim All = New TALMEBEX.EBTReissuanceService.Interface.BusinessEntities.ParticipantFormula()
@@ -125,38 +125,32 @@ Partial Public Class EBTReissuanceService
 
                     ' BFLevel comes from the matching participant for the fdtu to ldtu period.
                     ' With no match it keeps its default.
-                    For Each _parts In Me._service.BenefitFamily.CurrentParticipantsWithinEconmicUnit
-                        If _parts Is Nothing = False AndAlso _parts.ID = OldFormulaPart.ID Then
-                            All.BFLevel = _parts.GetBFLevel(fdtu, ldtu)
+                    For Each familyPart In Me._service.BenefitFamily.CurrentParticipantsWithinEconmicUnit
+                        If familyPart Is Nothing = False AndAlso familyPart.ID = reissuePart.ID Then
+                            All.BFLevel = familyPart.GetBFLevel(fdtu, ldtu)
                         End If
                     Next
 
                     All.specialDiet = part.specialDiet
                     All.formulaOnly = part.formulaOnly
-                    OldFormulaPart.partFormsNew.Add(All)
+                    reissuePart.partFormsNew.Add(All)
 
                 Next
             Next
 
-            For Each formulas In _newFlist
-                Dim fUnit = (From fUnit2 In _
-                         _newFlist _
-                 Select fUnit2 Where fUnit2 Is Nothing = False AndAlso fUnit2.ContainerId = formulas.ContainerId).FirstOrDefault
-            Next
-
-            Dim del_partid As New List(Of Guid)
+            Dim deletedContainerIds As New List(Of Guid)
             'Validate All NewFoods for each formulas to add next
-            For Each Part In LUpdateList
+            For Each Part In participantsForReissue
                 ' Only a participant whose first new row shows age 6 or more and not
                 ' formula-only, and whose first old row was special-diet and formula-only, is
                 ' checked here against the bundle maximum.
                 If Part.partFormsNew Is Nothing = False AndAlso Part.partFormsNew.Count > 0 AndAlso Part.partFormsNew(0).age >= 6 AndAlso Not Part.partFormsNew(0).formulaOnly Then
                     If Part.partFormsOld Is Nothing = False AndAlso Part.partFormsOld.Count > 0 AndAlso Part.partFormsOld(0).specialDiet AndAlso Part.partFormsOld(0).formulaOnly Then
 
-                        For Each EachOldFood In _oldFlist
+                        For Each EachOldFood In oldFormulaUnits
 
                             If EachOldFood.PartData.Count > 1 Then
-                                For Each Part2 In LUpdateList
+                                For Each Part2 In participantsForReissue
                                     If Part2.partFormsOld Is Nothing = False AndAlso Part2.partFormsOld.Count > 0 Then
                                         For Each formuls In Part.partFormsOld
                                             If formuls.ContainerID = EachOldFood.ContainerId Then
@@ -172,7 +166,7 @@ Partial Public Class EBTReissuanceService
 
                             Else
 
-                                For Each Part2 In LUpdateList
+                                For Each Part2 In participantsForReissue
                                     If Part2.partFormsOld Is Nothing = False AndAlso Part.partFormsOld.Count > 0 Then
                                         For Each formuls In Part.partFormsOld
                                             If formuls.ContainerID = EachOldFood.ContainerId Then
@@ -188,13 +182,13 @@ Partial Public Class EBTReissuanceService
 
                         ' Net use is used minus returned units over all old rows. It is
                         ' compared with maxForBundle of the first new row only.
-                        Dim TempSum As Decimal = Part.partFormsOld.Sum(Function(x) x.UnitsUsed - x.ReturnedUnits)
+                        Dim netUsedUnits As Decimal = Part.partFormsOld.Sum(Function(x) x.UnitsUsed - x.ReturnedUnits)
                         ftemp = Part.partFormsNew(0).maxForBundle()
                         'Validate if data is greater that is saved in DB
-                        If TempSum > ftemp Then
+                        If netUsedUnits > ftemp Then
 
                             'Remove ALL formulas from New Unit and FI Qty
-                            For Each newRec In _newFlist
+                            For Each newRec In newFormulaUnits
 
                                 For Each pt In newRec.PartData
                                     If pt.partId = Part.ID Then
@@ -202,8 +196,8 @@ Partial Public Class EBTReissuanceService
                                         ' 3-digit subcategory, so category 2 and subcategory
                                         ' 15 give "02015". It must match the format of
                                         ' NewBene.ItemCode.
-                                        Dim ft = "" & newRec.CategoryNr.ToString.PadLeft(2, "0") & newRec.SubCategoryNr.ToString.PadLeft(3, "0")
-                                        Dim foodIdx As Int16 = NewBene.ItemCode.FindIndex(Function(code) code = ft)
+                                        Dim itemCode = newRec.CategoryNr.ToString.PadLeft(2, "0") & newRec.SubCategoryNr.ToString.PadLeft(3, "0")
+                                        Dim foodIdx As Int16 = NewBene.ItemCode.FindIndex(Function(code) code = itemCode)
 
                                         ' The participant's share is taken off the container
                                         ' totals. A container whose issued units reach zero or
@@ -213,7 +207,7 @@ Partial Public Class EBTReissuanceService
 
                                         If newRec.IssuedUnits <= 0 Then
                                             ' Add id to the list.
-                                            del_partid.Add(newRec.ContainerId)
+                                            deletedContainerIds.Add(newRec.ContainerId)
                                         End If
 
                                         'Remove unit so that this food can not be added.
@@ -232,13 +226,13 @@ Partial Public Class EBTReissuanceService
                                             ' so its FI quantity is dropped as well.
                                             If Convert.ToDecimal(NewBene.AvailableUnits(foodIdx)) <= 0 Then
                                                 ' Add to the remove list so FI Qty is also removed from the list.
-                                                deletedFormulas.Add(ft)
+                                                deletedFormulas.Add(itemCode)
                                             End If
 
                                         End If
 
-                                        Dim newOnes = (From ft2 In _newFlist
-                                             Select ft2 Where ft2.ContainerId = newRec.ContainerId).FirstOrDefault
+                                        Dim newOnes = (From formulaUnit In newFormulaUnits
+                                             Select formulaUnit Where formulaUnit.ContainerId = newRec.ContainerId).FirstOrDefault
 
                                         If Not newOnes Is Nothing Then
                                             ' The filtered formula list is adjusted too, since
@@ -252,17 +246,16 @@ Partial Public Class EBTReissuanceService
 
                             Next
 
-                            Dim Tout = Part
                             ' An empty partFormsNew keeps this participant out of the
                             ' eligibility pass below, which requires at least one new row.
-                            Tout.partFormsNew.Clear()
+                            Part.partFormsNew.Clear()
 
-                            Dim par = Me.CurrentBenefitFamily.CurrentParticipants.Find(Function(p) p.ID = Tout.ID)
-                            Dim JustName = String.Empty
-                            If par Is Nothing = False Then JustName = par.FullNameFirstNameFirst()
+                            Dim participant = Me.CurrentBenefitFamily.CurrentParticipants.Find(Function(p) p.ID = Part.ID)
+                            Dim participantName = String.Empty
+                            If participant Is Nothing = False Then participantName = participant.FullNameFirstNameFirst()
                             ' MsgBox blocks until dismissed and appears once per participant
                             ' over the maximum.
-                            MsgBox("" & JustName & " may not receive extra benefits, because they have already used their maximum formula amount.")
+                            MsgBox(participantName & " may not receive extra benefits, because they have already used their maximum formula amount.")
 
                         End If
                     End If
@@ -271,27 +264,27 @@ Partial Public Class EBTReissuanceService
             Next
 
             'delete all items marked as deleted.
-            If del_partid.Count > 0 Then
+            If deletedContainerIds.Count > 0 Then
 
                 ' Removal waits until here because removing from _newFoodUnitsListV4 inside
                 ' its own For Each loop would throw InvalidOperationException.
-                For Each id In del_partid
+                For Each id In deletedContainerIds
                     ' Remove it from the new lists so does not loop again.
                     _newFoodUnitsListV4.RemoveAll(Function(i) i.ContainerId = id)
-                    _newFlist.RemoveAll(Function(i) i.ContainerId = id)
+                    newFormulaUnits.RemoveAll(Function(i) i.ContainerId = id)
                 Next
 
             End If
 
             'Calculate EligibleUnits for formula items on Newly Added Food and re-calculate with "oldPT.pctOfIssuance".
-            If _newFlist.Count > 0 Then
+            If newFormulaUnits.Count > 0 Then
 
                 ' Shares and usage are computed here for every participant with old rows, not
                 ' only those checked above.
-                For Each formulas In _oldFlist
+                For Each formulas In oldFormulaUnits
 
                     If formulas.PartData.Count > 1 Then
-                        For Each part In LUpdateList
+                        For Each part In participantsForReissue
                             If part.partFormsOld Is Nothing = False AndAlso part.partFormsOld.Count > 0 Then
                                 For Each formuls In part.partFormsOld
                                     If formuls.ContainerID = formulas.ContainerId Then
@@ -304,7 +297,7 @@ Partial Public Class EBTReissuanceService
 
                     Else
 
-                        For Each part In LUpdateList
+                        For Each part In participantsForReissue
                             If part.partFormsOld Is Nothing = False AndAlso part.partFormsOld.Count > 0 Then
                                 For Each formuls In part.partFormsOld
                                     If formuls.ContainerID = formulas.ContainerId Then
@@ -319,7 +312,7 @@ Partial Public Class EBTReissuanceService
                 Next
 
                 '**** Eligible Units for formula foods
-                For Each formulas In _newFlist
+                For Each formulas In newFormulaUnits
                     ' Eligibility is reset so the sums below accumulate from zero.
                     formulas.EligibleUnits = 0
                 Next
@@ -327,10 +320,10 @@ Partial Public Class EBTReissuanceService
                 ' This is one flag for the whole family, never reset. It turns True as soon as
                 ' two different participants share any old container.
                 Dim IsContainFormula As Boolean = False
-                For Each Part In LUpdateList
+                For Each Part In participantsForReissue
 
                     For Each oldFormula In Part.partFormsOld
-                        For Each NewFoodPart In LUpdateList
+                        For Each NewFoodPart In participantsForReissue
                             If NewFoodPart.ID <> Part.ID Then
                                 ' Check if the part has old formula. If so, there are no extra units to give him.
                                 For Each newFormula In NewFoodPart.partFormsOld
@@ -343,7 +336,7 @@ Partial Public Class EBTReissuanceService
                     Next
                 Next
 
-                For Each Part In LUpdateList
+                For Each Part In participantsForReissue
                     If Part.partFormsNew Is Nothing = False And Part.partFormsNew.Count > 0 Then
 
                         If Part.partFormsOld Is Nothing = False AndAlso Part.partFormsOld.Count > 0 Then
@@ -362,12 +355,12 @@ Partial Public Class EBTReissuanceService
                                 UnitsIssuedFormulaUsed = Part.partFormsOld.Sum(Function(x) x.UnitsUsed)
                             End If
                             u = NewFormulaIssued
-                            Dim IsType = GetLastIssuanceType(fdtu)
+                            Dim lastIssuanceType = GetLastIssuanceType(fdtu)
                             itemQty = Part.partFormsNew(0).maxForBundle
 
                             ' For any issuance type other than "ISSU", u is capped at the
                             ' bundle maximum. Issued 10 with a maximum of 8 gives 8.
-                            If IsType <> "ISSU" Then
+                            If lastIssuanceType <> "ISSU" Then
                                 'if it is issuance, old file below will do all work.
                                 u = IIf(u > itemQty, itemQty, u)
                             End If
@@ -384,7 +377,7 @@ Partial Public Class EBTReissuanceService
                                     If frm_.NewUnits <= 0 Then
 
                                         Dim formulaRec = (From fUnit In _
-                                            _newFlist _
+                                            newFormulaUnits _
                                     Select fUnit Where fUnit.ContainerId = frm_.ContainerID).FirstOrDefault
 
                                         ftemp = frm_.pctOfIssuance * u
@@ -398,7 +391,7 @@ Partial Public Class EBTReissuanceService
 
                                     If frm_.NewUnits <= 0 Then
                                         Dim formulaRec = (From fUnit In _
-                                                                 _newFlist _
+                                                                 newFormulaUnits _
                                                          Select fUnit Where fUnit.ContainerId = frm_.ContainerID).FirstOrDefault
 
                                         ftemp = frm_.pctOfIssuance * u
@@ -418,7 +411,7 @@ Partial Public Class EBTReissuanceService
 
                                 If frm_.NewUnits <= 0 Then
                                     Dim formulaRec = (From fUnit In _
-                                                             _newFlist _
+                                                             newFormulaUnits _
                                                      Select fUnit Where fUnit.ContainerId = frm_.ContainerID).FirstOrDefault
 
                                     ' A participant with no old formula keeps the full issued
@@ -434,7 +427,7 @@ Partial Public Class EBTReissuanceService
                 Next
             End If
 
-            For Each FoodUnits As FoodUnitsV4 In _newFlist
+            For Each FoodUnits As FoodUnitsV4 In newFormulaUnits
                 FoodUnits.EligibleUnits = ComputeTruncatedFormulaUnits(FoodUnits.ContainerId, _
                                                                          FoodUnits.NutritionalEquivalent, _
                                                                          FoodUnits.UnitsPerContainer, _
@@ -453,14 +446,14 @@ Partial Public Class EBTReissuanceService
                 ftemp = ftemp + foodNew.NewlyAddedUnits / (foodNew.UnitsPerContainer * foodNew.NutritionalEquivalent)
 
                 ' Truncate drops the fraction toward zero, so 4.7 becomes 4.
-                Dim CeilingVal As Decimal = Math.Truncate(ftemp)
+                Dim truncatedQty As Decimal = Math.Truncate(ftemp)
 
                 ' FiQty is built from the untruncated quantity. ItemQuantityDecimal is
                 ' replaced with the truncated value only when the item is kept.
                 Dim FiQty As ClinicServicesDataModule.Interface.BusinessEntities.Custom.FIFoodQty = Me.BuildFoodFIQty(foodNew.CategoryNr, foodNew.SubCategoryNr, ftemp)
 
                 ' Less than one whole container removes the item instead of issuing it.
-                If CeilingVal <= 0 Then
+                If truncatedQty <= 0 Then
 
                     ' Flag this item for deletion. Mark it for deletion. It will not be added to FI Qty list.
                     itemcode = "" & foodNew.CategoryNr.ToString.PadLeft(2, "0") & foodNew.SubCategoryNr.ToString.PadLeft(3, "0")
@@ -469,18 +462,18 @@ Partial Public Class EBTReissuanceService
                 Else
 
                     ' Set the new value for item.
-                    FiQty.ItemQuantityDecimal = CeilingVal
+                    FiQty.ItemQuantityDecimal = truncatedQty
 
                     ' The card balance is set, and the FI quantity added, only when the item
                     ' code exists on the card.
                     If foodIdx >= 0 Then
                         If EBTDeliveryMode = "Smart Card" Then
                             ' In Smart Card mode 4 containers are stored as 400.
-                            NewBene.AvailableUnits(foodIdx) = Convert.ToInt32(CeilingVal * 100)
+                            NewBene.AvailableUnits(foodIdx) = Convert.ToInt32(truncatedQty * 100)
                             newCardWork.Add(FiQty)
                         Else
                             'extend this by two decimal for response 8 new benefit issuance.
-                            NewBene.AvailableUnits(foodIdx) = CeilingVal.ToString("F2")
+                            NewBene.AvailableUnits(foodIdx) = truncatedQty.ToString("F2")
                             newCardWork.Add(FiQty)
                         End If
                     End If
