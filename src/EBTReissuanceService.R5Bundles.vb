@@ -18,7 +18,7 @@ Partial Public Class EBTReissuanceService
     Private Function UpdateR5Bundles(ByRef NewBene As BenefitsData, ByVal fdtu As Date, ByVal ldtu As Date, ByVal bundleOrCategoryVal As Integer, ByVal IsBundle As Boolean, ByVal deletedItems As ClientList(Of FoodUnitsV4), ByRef newCardWork As ClientList(Of FIFoodQty)) As List(Of String)
         Dim details As IEnumerable(Of FoodUnitsV4) 'all food units within a bundle of a new participant
         Dim newlyAdded As IEnumerable(Of FoodUnitsV4) '"Real" Newly added items
-        Dim ReviseTable As New Dictionary(Of Guid, Decimal) 'Guid is the Container ID, Decimal is Issued units in the container, These Issued units are used for the getting fewer units when participant initially issued the Category
+        Dim fullyUsedContainers As New Dictionary(Of Guid, Decimal) 'Guid is the Container ID, Decimal is Issued units in the container, These Issued units are used for the getting fewer units when participant initially issued the Category
         'Initialize the List just incase it hasn't been done yet
         If _oldFoodUnitsListV4 Is Nothing Then
             ' Empty lists make the queries below return nothing instead of failing on Nothing.
@@ -132,34 +132,23 @@ Partial Public Class EBTReissuanceService
                 End If
             Next
 
-            For Each newItem In newlyAdded
-                Dim existingUnit = (From fUnit In details
-                        Where fUnit.ContainerId = newItem.ContainerId
-                        Select fUnit).FirstOrDefault
-            Next
-
             'this is done so that we can reset IssuedUnits for all participants
             For Each foodUnit In details
-                Dim total As Decimal = details.Sum(Function(Item) Item.UsedUnits)
-                Dim totalIssuedUnits As Decimal = details.Sum(Function(Item) Item.IssuedUnits)
-                total = details.Where(Function(f) f.ContainerId = foodUnit.ContainerId).Sum(Function(f) f.UsedUnits)
-                totalIssuedUnits = details.Where(Function(f) f.ContainerId = foodUnit.ContainerId).Sum(Function(f) f.IssuedUnits)
-                ' Only this food unit's own issued and used figures are used below.
-                totalIssuedUnits = foodUnit.IssuedUnits
-                total = foodUnit.UsedUnits
+                Dim total As Decimal = foodUnit.UsedUnits
+                Dim totalIssuedUnits As Decimal = foodUnit.IssuedUnits
 
                 'The issued units are all used
                 If totalIssuedUnits = total Then
                     ' Dictionary.Add throws if two old food units share a ContainerId and both are
                     ' fully used.
-                    ReviseTable.Add(foodUnit.ContainerId, totalIssuedUnits) 'holds the total issued units
+                    fullyUsedContainers.Add(foodUnit.ContainerId, totalIssuedUnits) 'holds the total issued units
                 End If
                 If foodUnit.PartData.Count > 1 Then
                     'Multiple participants with same food item in the food unit of bundle
                     'so get their issued units and do computation
                     Dim FruQty As Decimal
                     Dim fruFence As Boolean = True
-                    Dim theFruSmallest As Guid
+                    Dim largestIssuedPartId As Guid
                     Dim kv As New Dictionary(Of Guid, Double)
 
                     For Each ptf In participantsForReissue
@@ -215,8 +204,8 @@ Partial Public Class EBTReissuanceService
                             ' kv has an entry only when some old formula matched this container
                             ' while UsedUnits > 0. That is the case that sets fruFence, so First
                             ' has a key to read.
-                            theFruSmallest = kv.First.Key
-                            If ptf.ID = theFruSmallest Then
+                            largestIssuedPartId = kv.First.Key
+                            If ptf.ID = largestIssuedPartId Then
                                 For Each smallResultFormula In ptf.partFormsOld
                                     If smallResultFormula.ContainerID = foodUnit.ContainerId Then
                                         smallResultFormula.UnitsUsed = foodUnit.UsedUnits
@@ -245,7 +234,7 @@ Partial Public Class EBTReissuanceService
             For Each newItem In newlyAdded
                 ' EligibleUnits is cleared here because the loop below adds to it with +=.
                 newItem.EligibleUnits = 0
-                If ReviseTable.ContainsKey(newItem.ContainerId) AndAlso newItem.IssuedUnits = ReviseTable(newItem.ContainerId) Then
+                If fullyUsedContainers.ContainsKey(newItem.ContainerId) AndAlso newItem.IssuedUnits = fullyUsedContainers(newItem.ContainerId) Then
                     newItem.MaxFRAllowance = 0
                     For Each ptf In participantsForReissue
                         If Not ptf.partFormsNew Is Nothing Then
@@ -265,20 +254,17 @@ Partial Public Class EBTReissuanceService
                     ' foundInOld becomes True when any new formula's container also appears among
                     ' this participant's old formulas.
                     Dim foundInOld As Boolean = False
-                    foundInOld = False
-                    If Not foundInOld Then
-                        For Each newForm In ptf.partFormsNew
-                            For Each oldForm In ptf.partFormsOld
-                                If oldForm.ContainerID = newForm.ContainerID Then
-                                    foundInOld = True
-                                    Exit For
-                                End If
-                            Next
-                            If foundInOld Then
+                    For Each newForm In ptf.partFormsNew
+                        For Each oldForm In ptf.partFormsOld
+                            If oldForm.ContainerID = newForm.ContainerID Then
+                                foundInOld = True
                                 Exit For
                             End If
                         Next
-                    End If
+                        If foundInOld Then
+                            Exit For
+                        End If
+                    Next
 
                     ' This is the same single item before and after. The allowance is the smaller
                     ' of issued and max: issued 4, max 3 gives 3. A bundle or several new items go
@@ -325,15 +311,12 @@ Partial Public Class EBTReissuanceService
                             End If
                         Next
                     ElseIf Not ptf.partFormsNew Is Nothing Then
-                        Dim prtf As ParticipantForReissue
-
-                        prtf = ptf
                         Dim totalPastIssues As Decimal = ptf.partFormsOld.Sum(Function(item) item.UnitsUsed)
                         ' ReturnedUnits is set to 0 for every old formula built above, so
                         ' totalPurchased is 0 here.
                         Dim totalPurchased As Decimal = ptf.partFormsOld.Sum(Function(item) item.ReturnedUnits)
                         Dim totalIssuedUnits As Decimal = ptf.partFormsNew.Sum(Function(item) item.IssuedUnits)
-                        For Each partF In prtf.partFormsNew
+                        For Each partF In ptf.partFormsNew
                             Dim newUnit As FoodUnitsV4
                             Dim oldUnit As FoodUnitsV4
                             Dim pctPurchased As Decimal
@@ -404,13 +387,13 @@ Partial Public Class EBTReissuanceService
                     If totalIssued + totalPast > totMaxAllowed Then
 
                         '**** ---> Algorithm #2 <----*******
-                        Dim largestIsuedUnits As Decimal = Decimal.MinValue
+                        Dim largestIssuedUnits As Decimal = Decimal.MinValue
                         Dim largestPartForm As ParticipantFormula = Nothing
                         Dim decimalBasedOn As String = String.Empty
                         Dim fu As FoodUnitsV4 = Nothing
                         For Each partForm In ptf.partFormsNew
-                            If partForm.IssuedUnits > largestIsuedUnits Then
-                                largestIsuedUnits = partForm.IssuedUnits
+                            If partForm.IssuedUnits > largestIssuedUnits Then
+                                largestIssuedUnits = partForm.IssuedUnits
                                 largestPartForm = partForm
                             End If
 
@@ -474,29 +457,29 @@ Partial Public Class EBTReissuanceService
                 tmTotalAvailableUnits = Math.Round(tmTotalAvailableUnits * 100000, 0) / 100000
                 If tmTotalEligibleUnits + tmTotalUsedUnits > tmTotalAvailableUnits Then
                     ' Take the excess from the food unit with the most eligible units
-                    Dim richNess As Decimal = Decimal.MinValue
-                    Dim theRichestPerson As FoodUnitsV4 = Nothing
+                    Dim mostEligibleUnits As Decimal = Decimal.MinValue
+                    Dim mostEligibleUnit As FoodUnitsV4 = Nothing
                     Dim decimalBasedOn As String = String.Empty
                     ' Only items that also exist in details can be trimmed. Ties keep the first
                     ' one found.
-                    For Each zPerson In details2
+                    For Each candidate In details2
                         Dim match = (From fUnit In details
-                                     Where fUnit.ContainerId = zPerson.ContainerId
+                                     Where fUnit.ContainerId = candidate.ContainerId
                                      Select fUnit).FirstOrDefault
-                        If zPerson.EligibleUnits > richNess AndAlso Not match Is Nothing Then
-                            richNess = zPerson.EligibleUnits
-                            theRichestPerson = zPerson
+                        If candidate.EligibleUnits > mostEligibleUnits AndAlso Not match Is Nothing Then
+                            mostEligibleUnits = candidate.EligibleUnits
+                            mostEligibleUnit = candidate
                         End If
                     Next
-                    If Not theRichestPerson Is Nothing Then
+                    If Not mostEligibleUnit Is Nothing Then
                         Dim pcList = From prodContainer In ProductContainers
-                                     Where prodContainer.ID = theRichestPerson.ContainerId
+                                     Where prodContainer.ID = mostEligibleUnit.ContainerId
                                      From product In AllProducts
                                      Select prodContainer, product
                         decimalBasedOn = (From f In pcList Where f.product.ID = f.prodContainer.Prod_ID Select f.product.DecimalBasedIssuanceCd).FirstOrDefault
                         Dim theDeltaSmallest As Decimal = GetSmallestQuantity(decimalBasedOn)
-                        While tmTotalEligibleUnits + tmTotalUsedUnits > tmTotalAvailableUnits AndAlso theRichestPerson.EligibleUnits > 0
-                            theRichestPerson.EligibleUnits -= theDeltaSmallest * theRichestPerson.NutritionalEquivalent * theRichestPerson.UnitsPerContainer
+                        While tmTotalEligibleUnits + tmTotalUsedUnits > tmTotalAvailableUnits AndAlso mostEligibleUnit.EligibleUnits > 0
+                            mostEligibleUnit.EligibleUnits -= theDeltaSmallest * mostEligibleUnit.NutritionalEquivalent * mostEligibleUnit.UnitsPerContainer
                             ' The recomputed total sums all of newlyAdded, deleted items included,
                             ' and is not rounded to five places. Later passes compare that figure,
                             ' not the details2 total.
@@ -509,8 +492,8 @@ Partial Public Class EBTReissuanceService
 
             'Build the card quantities
             For Each newItem In newlyAdded
-                Dim newUnit As FoodUnitsV4
-                newUnit = (From fUnit In details
+                Dim oldUnit As FoodUnitsV4
+                oldUnit = (From fUnit In details
                            Where fUnit.ContainerId = newItem.ContainerId
                            Select fUnit).FirstOrDefault
                 Dim FoodUnit = newItem
@@ -530,9 +513,9 @@ Partial Public Class EBTReissuanceService
 
                     formulaFoodUnits = formulaFoodUnits + (FoodUnit.NewlyAddedUnits / FoodUnit.UnitsPerContainer)
 
-                    If Not newUnit Is Nothing Then
-                        If newUnit.UsedUnits > 0 Then
-                            formulaFoodUnits = formulaFoodUnits - (newUnit.UsedUnits / newUnit.UnitsPerContainer)
+                    If Not oldUnit Is Nothing Then
+                        If oldUnit.UsedUnits > 0 Then
+                            formulaFoodUnits = formulaFoodUnits - (oldUnit.UsedUnits / oldUnit.UnitsPerContainer)
                         End If
                     End If
                 Else
@@ -543,9 +526,9 @@ Partial Public Class EBTReissuanceService
 
                     formulaFoodUnits = formulaFoodUnits + (FoodUnit.NewlyAddedUnits / (FoodUnit.UnitsPerContainer * FoodUnit.NutritionalEquivalent))
 
-                    If Not newUnit Is Nothing Then
-                        If newUnit.UsedUnits > 0 Then
-                            formulaFoodUnits = formulaFoodUnits - (newUnit.UsedUnits / (newUnit.UnitsPerContainer * newUnit.NutritionalEquivalent))
+                    If Not oldUnit Is Nothing Then
+                        If oldUnit.UsedUnits > 0 Then
+                            formulaFoodUnits = formulaFoodUnits - (oldUnit.UsedUnits / (oldUnit.UnitsPerContainer * oldUnit.NutritionalEquivalent))
                         End If
                     End If
                 End If
