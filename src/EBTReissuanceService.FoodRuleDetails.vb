@@ -29,7 +29,7 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
         ' changed at all.
         prodContainers = ProductContainers.Where(Function(t) t.ID = fu.ContainerId AndAlso t.SortOrder >= 0)
 
-        Dim container As cProdContainerReadOnly = prodContainers.Select(Function(prodContainer) prodContainer).FirstOrDefault()
+        Dim container As cProdContainerReadOnly = prodContainers.FirstOrDefault()
         If container IsNot Nothing Then
             product = _foodRulesService.GetProduct(container.Prod_ID)
             ' An empty FormulaTypeCd on the product keeps the code already on fu.
@@ -51,14 +51,13 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
                     Next
                 Next
 
-                ' The descending sort overrides the ascending one. The result is the highest
-                ' NutritionalEqNr among the product's rules that are on the profile.
-                Dim selectedProdruleitem = (From item In prescribedFoodRuleProductList
-                 Order By item.NutritionalEqNr).Select(Function(item) item).OrderByDescending(Function(item) item.NutritionalEqNr).FirstOrDefault()
+                ' The result is the highest NutritionalEqNr among the product's rules that are on
+                ' the profile. On a tie, the first in list order is kept.
+                Dim selectedProdruleitem = prescribedFoodRuleProductList.OrderByDescending(Function(item) item.NutritionalEqNr).FirstOrDefault()
                 If selectedProdruleitem IsNot Nothing Then
                     fu.NutritionalEquivalent = selectedProdruleitem.NutritionalEqNr
 
-                    Dim existingFR = (From eFoodRule In rules Where eFoodRule.FoodRuleID = selectedProdruleitem.FDR_ID).Select(Function(item) item).FirstOrDefault()
+                    Dim existingFR = (From eFoodRule In rules Where eFoodRule.FoodRuleID = selectedProdruleitem.FDR_ID).FirstOrDefault()
                     ' If no profile rule matches, fu keeps its previous foodRule.
                     If existingFR IsNot Nothing Then
                         fu.foodRule = existingFR
@@ -115,7 +114,7 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
         Dim prodContainers As IEnumerable(Of cProdContainerReadOnly)
 
         prodContainers = ProductContainers.Where(Function(t) t.ID = fu.ContainerId AndAlso t.SortOrder >= 0)
-        Dim container As cProdContainerReadOnly = prodContainers.Select(Function(prodContainer) prodContainer).FirstOrDefault()
+        Dim container As cProdContainerReadOnly = prodContainers.FirstOrDefault()
         Dim foodRules As New ClientList(Of cFRProdReadOnly)
         If container IsNot Nothing Then
             Dim product As cProductReadOnly = _foodRulesService.GetProduct(container.Prod_ID)
@@ -148,7 +147,7 @@ Partial Public Class EBTReissuanceService : Implements IEBTReissuanceService, ID
         Dim bundleMax As Decimal = Decimal.MinValue
         Dim product As cProductReadOnly
         prodContainers = ProductContainers.Where(Function(t) t.ID = fu.ContainerId AndAlso t.SortOrder >= 0)
-        Dim container As cProdContainerReadOnly = prodContainers.Select(Function(prodContainer) prodContainer).FirstOrDefault()
+        Dim container As cProdContainerReadOnly = prodContainers.FirstOrDefault()
         If container IsNot Nothing Then
             product = _foodRulesService.GetProduct(container.Prod_ID)
             Dim constraints As New List(Of Decimal)

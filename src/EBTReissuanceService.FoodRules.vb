@@ -38,7 +38,7 @@ Partial Public Class EBTReissuanceService
         Dim nutritionalEquivalentNr As Decimal = 1
         Dim filteredProdCont = ProductContainers.Where(Function(prodContainer) prodContainer.ID = PConID)
         ' Get 1 nonformula product container
-        Dim cProdCont As FoodRuleController.Interface.BusinessEntities.cProdContainerReadOnly = filteredProdCont.Select(Function(prodContainer) prodContainer).FirstOrDefault
+        Dim cProdCont As FoodRuleController.Interface.BusinessEntities.cProdContainerReadOnly = filteredProdCont.FirstOrDefault
 
         ' Decimal.MaxValue means no limit yet. It stays that way for every key if none of the
         ' rules names this product.
@@ -50,7 +50,7 @@ Partial Public Class EBTReissuanceService
             Dim product As cProductReadOnly = _foodRulesService.GetProduct(cProdCont.Prod_ID)
             ' PreparedSizeNr takes precedence over UnitsPerContainerNr when it has a value.
             If cProdCont.PreparedSizeNr.HasValue Then
-                unitsPerContainer = CType(cProdCont.PreparedSizeNr, Decimal)
+                unitsPerContainer = cProdCont.PreparedSizeNr.Value
             Else
                 unitsPerContainer = cProdCont.UnitsPerContainerNr
             End If
@@ -122,9 +122,8 @@ Partial Public Class EBTReissuanceService
                 ' units, which is why the Contains check below is needed to keep each unit
                 ' once.
                 Dim foodUnitList = unitsList.Where(Function(foodUnit) FoodRuleNutritionalEqNumber(foodUnit.FoodRuleId, foodUnit.ContainerId))
-                Dim selectedList = foodUnitList.Select(Function(ncw) ncw)
-                If selectedList IsNot Nothing AndAlso selectedList.Count <> 0 Then
-                    For Each formulaFoodUnit In selectedList
+                If foodUnitList IsNot Nothing AndAlso foodUnitList.Count <> 0 Then
+                    For Each formulaFoodUnit In foodUnitList
                         ' there could be duplicate items, so add only if not already in the list
                         If IsFormulaOrMedicalFood(formulaFoodUnit) AndAlso Not formulaFoodUnits.Contains(formulaFoodUnit) Then
                             formulaFoodUnits.Add(formulaFoodUnit)
@@ -287,7 +286,6 @@ Partial Public Class EBTReissuanceService
         Dim itemNr As Byte = System.Convert.ToByte(ctg)
         Dim itemSubNr As Int16 = System.Convert.ToInt16(subCtg)
         Dim foundPC As Boolean = False
-        Dim foundProduct As Boolean = False
 
         ' The issued food items are checked first, and the first match on category and
         ' subcategory wins.
@@ -367,7 +365,6 @@ Partial Public Class EBTReissuanceService
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function CurrentFoodCategoryID(ByVal ctgNr As Byte) As Guid
-        Dim selectedCategoryID As Guid = Guid.Empty
 
         ' This reads FoodCategories, not AllFoodCategories. When there is no match,
         ' FirstOrDefault returns Guid.Empty.

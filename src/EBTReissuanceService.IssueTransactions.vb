@@ -15,8 +15,8 @@ Partial Public Class EBTReissuanceService
     Private Function GetIssueTransactionList(ByVal fdtu As Date) As IEnumerable(Of cEBTIssuance)
 
         Dim issueList As New List(Of cEBTIssuance)
-        For Each CardChit As cEBTCard In SelectedIncomeFamily.cEBTCardList
-            issueList.AddRange(CardChit.cEBTIssuanceList)
+        For Each card As cEBTCard In SelectedIncomeFamily.cEBTCardList
+            issueList.AddRange(card.cEBTIssuanceList)
         Next
 
         ' The second From repeats each issuance once per issued food item, and an issuance

@@ -171,24 +171,24 @@ Partial Public Class EBTReissuanceService
                                                 ' returned check. The count is then the number of
                                                 ' this member's distinct prescriptions in effect on
                                                 ' firstUseDt.
-                                                Dim unscheduleRxList = (From issuance In checkIssuance, participantRx In participantRxList
+                                                Dim unscheduledRxCount = (From issuance In checkIssuance, participantRx In participantRxList
                                                                         Where participantRx.EffectiveBegDt.Date <= firstUseDt.Date AndAlso
                                                                               (Not participantRx.EffectiveEndDt.HasValue OrElse participantRx.EffectiveEndDt.Value.Date >= firstUseDt.Date)
                                                                         Select participantRx Distinct).Count
-                                                _enableReIssueReason = unscheduleRxList > 0
+                                                _enableReIssueReason = unscheduledRxCount > 0
                                             End If
                                             'PossibleReissue dictionary use to holder all participant 
                                             'that get ReIssueCurrentMonth check turn on
                                             If _possibleReIssue.ContainsKey(part.ID) Then
-                                                Dim possibleReissueDate As List(Of Date) = _possibleReIssue.Item(part.ID)
-                                                If Not possibleReissueDate.Contains(firstUseDt.Date) Then
-                                                    possibleReissueDate.Add(firstUseDt.Date)
-                                                    _possibleReIssue.Item(part.ID) = possibleReissueDate
+                                                Dim possibleReissueDates As List(Of Date) = _possibleReIssue.Item(part.ID)
+                                                If Not possibleReissueDates.Contains(firstUseDt.Date) Then
+                                                    possibleReissueDates.Add(firstUseDt.Date)
+                                                    _possibleReIssue.Item(part.ID) = possibleReissueDates
                                                 End If
                                             Else
-                                                Dim possibleReissueDate As New List(Of Date)
-                                                possibleReissueDate.Add(firstUseDt.Date)
-                                                _possibleReIssue.Add(part.ID, possibleReissueDate)
+                                                Dim possibleReissueDates As New List(Of Date)
+                                                possibleReissueDates.Add(firstUseDt.Date)
+                                                _possibleReIssue.Add(part.ID, possibleReissueDates)
                                             End If
 
                                             ' Set for any matching household member, even when

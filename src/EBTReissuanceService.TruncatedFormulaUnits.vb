@@ -31,7 +31,7 @@ Partial Public Class EBTReissuanceService
         Dim ingredientCount As Decimal = 0
         ' The issuance code comes from the product linked to this container; with no match or
         ' a blank code, plain truncation is used below.
-        Dim proportionUsed = (From prodContainer In Me.ProductContainers
+        Dim decimalIssuanceCd = (From prodContainer In Me.ProductContainers
                               Where prodContainer.ID = containerID
                               From product In Me.AllProducts
                               Where product.ID = prodContainer.Prod_ID
@@ -39,16 +39,16 @@ Partial Public Class EBTReissuanceService
         ' Returns are added back, so the net can go negative; Math.Truncate then rounds toward
         ' zero.
         Dim netAllowance = maxFRAllowance + returned - used
-        If (Not String.IsNullOrWhiteSpace(proportionUsed)) Then
+        If (Not String.IsNullOrWhiteSpace(decimalIssuanceCd)) Then
 
             'If this is an ingeredient item, compute the truncated item quantity and truncate
             'Ticket 5795 - Issuance formula should be rounded instead of truncated when it is being dispensed as ready to serve.
             If categoryNr = 19 Then
                 ' Category 19 skips the nutritional equivalent and divides by container units
                 ' only.
-                ingredientCount = CDec((Me.IssuanceRounding(netAllowance / unitsPerContainer, proportionUsed)))
+                ingredientCount = CDec(Me.IssuanceRounding(netAllowance / unitsPerContainer, decimalIssuanceCd))
             Else
-                ingredientCount = CDec((Me.IssuanceRounding(netAllowance / nutritionalEquivalent / unitsPerContainer, proportionUsed)))
+                ingredientCount = CDec(Me.IssuanceRounding(netAllowance / nutritionalEquivalent / unitsPerContainer, decimalIssuanceCd))
 
             End If
 

@@ -149,15 +149,15 @@ Public WriteOnly Property FoodBenefitsService() As FoodBenefits.Interface.servic
     ''' </summary>
     Friend ReadOnly Property InfantExtraOuncesFormulaNoBF() As Decimal
         Get
-            Dim tempVal As Decimal = 0.0D
+            Dim extraOunces As Decimal = 0.0D
             Dim infantExtraOuncesFormula As SysParm.Interface.BusinessEntities.cSystemParameter = _
                 _systemParmService.GetSystemParameter("Food.InfantExtraOuncesFormulaNoBF")
             If Not (infantExtraOuncesFormula Is Nothing) Then
                 If infantExtraOuncesFormula.DecimalValue.HasValue Then
-                    tempVal = infantExtraOuncesFormula.DecimalValue.Value
+                    extraOunces = infantExtraOuncesFormula.DecimalValue.Value
                 End If
             End If
-            Return tempVal
+            Return extraOunces
 
         End Get
     End Property
@@ -167,15 +167,15 @@ Public WriteOnly Property FoodBenefitsService() As FoodBenefits.Interface.servic
     ''' </summary>
     Friend ReadOnly Property InfantExtraOuncesFormulaPartBF() As Decimal
         Get
-            Dim tempVal As Decimal = 0.0D
+            Dim extraOunces As Decimal = 0.0D
             Dim infantExtraOuncesFormula As SysParm.Interface.BusinessEntities.cSystemParameter = _
                 _systemParmService.GetSystemParameter("Food.InfantExtraOuncesFormulaPartBF")
             If Not (infantExtraOuncesFormula Is Nothing) Then
                 If infantExtraOuncesFormula.DecimalValue.HasValue Then
-                    tempVal = infantExtraOuncesFormula.DecimalValue.Value
+                    extraOunces = infantExtraOuncesFormula.DecimalValue.Value
                 End If
             End If
-            Return tempVal
+            Return extraOunces
         End Get
     End Property
     ''' <summary>
@@ -293,8 +293,7 @@ Public WriteOnly Property FoodBenefitsService() As FoodBenefits.Interface.servic
                 _foodIssuanceCycle = _systemParmService.GetSystemParameter("FI.FoodIssuanceCycle")
             End If
 
-            Dim foodCycleDeliveryMode As String = _foodIssuanceCycle.CharacterValue
-            Return foodCycleDeliveryMode
+            Return _foodIssuanceCycle.CharacterValue
 
         End Get
     End Property
@@ -314,11 +313,11 @@ Public WriteOnly Property FoodBenefitsService() As FoodBenefits.Interface.servic
             ' Picks the card whose latest HOTC transaction is newest, counting only cards with at
             ' least one issuance. It returns Nothing if there is none. _selectedIncomeFamily must
             ' be set, or the query fails.
-            Dim hotActivities = (From Item In _selectedIncomeFamily.cEBTCardList _
+            Dim hotCard = (From Item In _selectedIncomeFamily.cEBTCardList _
                   From cardTran In _selectedIncomeFamily.MostRecentTransactionList _
                                  Where cardTran.EBTC_ID = Item.ID AndAlso cardTran.EBTTransactionTypeCd.IsEqual("HOTC") _
                                  AndAlso Item.cEBTIssuanceList.Count > 0).OrderByDescending(Function(p) p.cardTran.TransactionDt).Select(Function(p) p.Item).FirstOrDefault
-            Return hotActivities
+            Return hotCard
 
         End Get
     End Property
