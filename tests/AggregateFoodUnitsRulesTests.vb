@@ -137,28 +137,11 @@ Public Class AggregateFoodUnitsRulesTests
     End Sub
 
     ''' <summary>
-    ''' In the current month with Smart Card delivery, GetNewRx asks CheckTransferAvailability: the
-    ''' hot card still holds this month's formula and the active card, loaded by card number, has no
-    ''' transfer of it, so the month is pending.
-    ''' </summary>
-    <Fact>
-    Public Sub InTheCurrentMonthASmartCardIsCheckedForPendingTransfers()
-        Dim h As New TestHousehold
-        Dim formula As cProdContainerReadOnly = Nothing
-        Dim infant = AnInfant(h, formula, 999, "PART", "PART", True)
-        h.Issuance(infant, FoodProfile(h, infant), "F", TestHousehold.CurrentMonth, h.Food(formula, 4))
-        HotAndActiveCards(h, formula)
-
-        h.Aggregate(TestHousehold.CurrentMonth)
-
-        Assert.Equal({TestHousehold.CurrentMonth}, h.Field(Of List(Of Date))("_pendingTransferFDTU"))
-        Assert.Equal(870D, h.NewUnits(formula).MaxFRAllowance)
-    End Sub
-
-    ''' <summary>
-    ''' Of two issuances for the month, the latest created decides: the older one, listed first,
-    ''' was made under the prescription in effect, the newer one under another, so the transfer
-    ''' is checked.
+    ''' Of two issuances for the current month, the latest created decides: the older one, listed
+    ''' first, was made under the prescription in effect, the newer one under another. With Smart
+    ''' Card delivery, GetNewRx then asks CheckTransferAvailability: the hot card still holds this
+    ''' month's formula and the active card, loaded by card number, has no transfer of it, so the
+    ''' month is pending.
     ''' </summary>
     <Fact>
     Public Sub TheLatestCreatedIssuanceOfAMonthDecidesTheReissue()
@@ -169,11 +152,15 @@ Public Class AggregateFoodUnitsRulesTests
         older.PRx_ID = infant.cParticipantRXList(0).ID
         older.CreateDt = older.CreateDt.Value.AddDays(-1)
         h.Issuance(infant, FoodProfile(h, infant), "F", TestHousehold.CurrentMonth, h.Food(formula, 4))
-        HotAndActiveCards(h, formula)
+        Dim unit = h.DataModule.BenefitFamily.cIncomeFamilyList(0)
+        unit.CardNr = 42
+        unit.cEBTCardList.Add(Card(formula, "HOTC", TestHousehold.CurrentMonth.AddMonths(1)))
+        h.DataModule.BenefitFamily.cEBTCardList.Add(Card(formula, "ACTV", TestHousehold.CurrentMonth.AddMonths(-1)))
 
         h.Aggregate(TestHousehold.CurrentMonth)
 
         Assert.Equal({TestHousehold.CurrentMonth}, h.Field(Of List(Of Date))("_pendingTransferFDTU"))
+        Assert.Equal(870D, h.NewUnits(formula).MaxFRAllowance)
     End Sub
 
     <Fact>
@@ -262,17 +249,6 @@ Public Class AggregateFoodUnitsRulesTests
     Private Shared Function FoodProfile(ByVal h As TestHousehold, ByVal infant As cParticipant) As cPProfileReadOnly
         Return h.FoodRules.GetParticipantProfile(infant.cParticipantRXList(0).PPro_ID)
     End Function
-
-    ''' <summary>
-    ''' A hot card of the first economic unit that still holds this month's formula, and an active
-    ''' card with that card number, loaded through the data module, that has no transfer of it.
-    ''' </summary>
-    Private Shared Sub HotAndActiveCards(ByVal h As TestHousehold, ByVal formula As cProdContainerReadOnly)
-        Dim unit = h.DataModule.BenefitFamily.cIncomeFamilyList(0)
-        unit.CardNr = 42
-        unit.cEBTCardList.Add(Card(formula, "HOTC", TestHousehold.CurrentMonth.AddMonths(1)))
-        h.DataModule.BenefitFamily.cEBTCardList.Add(Card(formula, "ACTV", TestHousehold.CurrentMonth.AddMonths(-1)))
-    End Sub
 
     ''' <summary>
     ''' A card whose newest transaction is of that type, issued this month's formula a few days
